@@ -46,6 +46,7 @@ Public Class Dev
 
         Public Shared Sub DoTask()
             If Not Check.CheckGlobalLicense() Then Exit Sub
+            If Not Check.CheckDbAccessiblity() Then Exit Sub
 
             pRequest = New RequestUrlParams(pUseCryptedParams, pLicense.saltKey)
             If Not Check.CheckLIC() Then Exit Sub
