@@ -32,17 +32,15 @@ Namespace HelpersObnorelPublic
         ' Values bind in order to @p0, @p1, ...
         Public Shared Function GetDataTable(sql As String, ParamArray values() As Object) As DataTable
             Dim table As New DataTable
-            Using command As Mono.Data.Sqlite.SqliteCommand = CreateCommand(sql, values)
+            Using command As Mono.Data.Sqlite.SqliteCommand = CreateCommand(sql, values), connection As Mono.Data.Sqlite.SqliteConnection = command.Connection
                 Call New Mono.Data.Sqlite.SqliteDataAdapter(command).Fill(table)
-                command.Connection.Close()
             End Using
             Return table
         End Function
 
         Public Shared Function Execute(sql As String, ParamArray values() As Object) As Integer
-            Using command As Mono.Data.Sqlite.SqliteCommand = CreateCommand(sql, values)
-                Execute = command.ExecuteNonQuery()
-                command.Connection.Close()
+            Using command As Mono.Data.Sqlite.SqliteCommand = CreateCommand(sql, values), connection As Mono.Data.Sqlite.SqliteConnection = command.Connection
+                Return command.ExecuteNonQuery()
             End Using
         End Function
 
