@@ -51,10 +51,6 @@ Public Class PagesTests
         End Using
     End Function
 
-    Private Shared Function Fetch(page As String, query As String) As String
-        Return Host.Fetch(page, query)
-    End Function
-
     Private Shared Function Value(key As XDocument, list As String, name As String) As String
         Return key.Root.Element(list).Elements().Where(Function(x) x.@name = name).Select(Function(x) x.@value).FirstOrDefault()
     End Function
@@ -66,7 +62,7 @@ Public Class PagesTests
     <Fact>
     Public Sub GetConfigAnswersTheSchemesKeyWithTheRequestsCredentialsInDemoModeAndLogsIt()
         Dim logs As Integer = LogCount()
-        Dim key As XDocument = XDocument.Parse(Fetch("getconfig.aspx", "id=main&lic=L1&user=alice&password=pw"))
+        Dim key As XDocument = XDocument.Parse(Host.Fetch("getconfig.aspx", "id=main&lic=L1&user=alice&password=pw"))
 
         Assert.Equal("de", Value(key, "params", "\System\Language"))
         Assert.Equal("alice", Value(key, "params", "\Accounts\Account_0\Username"))
@@ -88,7 +84,7 @@ Public Class PagesTests
     <InlineData("id=forced&lic=L1&user=carol", "carol", "A2", Nothing)>
     <InlineData("id=main&lic=L1&akticketid=T1", "sipuser", "", "")>
     Public Sub GetConfigFindsTheAccountOrTicketCredentials(query As String, username As String, account As String, extraUsername As String)
-        Dim key As XDocument = XDocument.Parse(Fetch("getconfig.aspx", query))
+        Dim key As XDocument = XDocument.Parse(Host.Fetch("getconfig.aspx", query))
 
         Assert.Equal(username, Value(key, "params", "\Accounts\Account_0\Username"))
         Assert.Contains("&acc=" & account & "&", Value(key, "params", "\AutoProvisioning\KeepAlivePollFetchURLs"))
@@ -104,7 +100,7 @@ Public Class PagesTests
     <InlineData("id=empty&lic=L1", MessageTypes.GLOBAL_ERROR_NO_CONFIGURATION, "en")>
     <InlineData("id=soon&lic=L1", MessageTypes.ENTERPRISE_ERROR_CUSTOMER_WILL_EXPIRE, "it")>
     Public Sub GetConfigPutsTheMessageTypeIntoTheMessageUrl(query As String, messageType As MessageTypes, language As String)
-        Dim key As XDocument = XDocument.Parse(Fetch("getconfig.aspx", query))
+        Dim key As XDocument = XDocument.Parse(Host.Fetch("getconfig.aspx", query))
 
         Assert.Equal(String.Format("http://127.0.0.1/message.aspx?type={0}&lcid=1033", CInt(messageType)),
                      Value(key, "params", "\AutoProvisioning\AfterAutoProvImportedMessageInfoURL"))
@@ -115,7 +111,7 @@ Public Class PagesTests
     <Fact>
     Public Sub GetConfigWithEchoAnswersTheKeyAsHtmlWithThePcInfo()
         Dim logs As Integer = LogCount()
-        Dim page As String = Fetch("getconfig.aspx", "id=main&lic=L1&winuser=w1&echo=1")
+        Dim page As String = Host.Fetch("getconfig.aspx", "id=main&lic=L1&winuser=w1&echo=1")
 
         Assert.StartsWith("------------- Phone Parameter -------------<br><br>----------------- PC Info -----------------<br>\\Windows user=w1<br>", page)
         Assert.Contains("<br>\System\Language=de<br>", page)
@@ -126,7 +122,7 @@ Public Class PagesTests
     Public Sub GetConfigAnswersTheHtmlErrorWhenTheDatabaseCannotBeOpened()
         File.Move(Database, Database & ".away")
         Try
-            Assert.StartsWith("<table ", Fetch("getconfig.aspx", "id=main&lic=L1"))
+            Assert.StartsWith("<table ", Host.Fetch("getconfig.aspx", "id=main&lic=L1"))
         Finally
             File.Move(Database & ".away", Database)
         End Try
@@ -138,7 +134,7 @@ Public Class PagesTests
         aes.Padding = Security.Cryptography.PaddingMode.Zeros
         aes.Key = Text.Encoding.ASCII.GetBytes("PLACEHOLDER_KEY!")
         aes.IV = aes.Key
-        Dim cipher As Byte() = Convert.FromBase64String(Fetch("encryption.aspx", ""))
+        Dim cipher As Byte() = Convert.FromBase64String(Host.Fetch("encryption.aspx", ""))
 
         Assert.Equal("0123456789012345678901234567890123456789",
                      Text.Encoding.ASCII.GetString(aes.CreateDecryptor().TransformFinalBlock(cipher, 0, cipher.Length)).TrimEnd(ChrW(0)))
@@ -146,7 +142,7 @@ Public Class PagesTests
 
     <Fact>
     Public Sub ServicesAnswersNothing()
-        Assert.Equal("", Fetch("services.aspx", ""))
+        Assert.Equal("", Host.Fetch("services.aspx", ""))
     End Sub
 
 End Class
