@@ -98,7 +98,6 @@ Namespace HelpersAutoprov
 
         ' The client's parameter that holds a licence feature.
         Public Shared Function GetParamString(parameter As Parameter, shortName As Boolean) As String
-            If shortName Then Return parameter.ToString
             Return "\License\" & parameter.ToString
         End Function
     End Class
