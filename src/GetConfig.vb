@@ -35,8 +35,8 @@ Public Class Dev
 
         Private Shared pLicense As HelpersAutoprov.XLicense.Lic
         Private Shared pLicenseValidUntil As Date
-        Private Shared pRequest As RequestUrlParams
-        Private Shared pScheme As AutoprovLibs.v2.Structures.DB.Scheme
+        <ThreadStatic> Private Shared pRequest As RequestUrlParams
+        <ThreadStatic> Private Shared pScheme As AutoprovLibs.v2.Structures.DB.Scheme
         Private Shared pAprTemplatePath As String
 
         Private Const pUseCryptedParams As Boolean = False

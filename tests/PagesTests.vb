@@ -75,6 +75,11 @@ Public Class PagesTests
         Assert.Equal(CInt(SkipListValue.SkipList_LinkedToOtherParam).ToString, Value(key, "skip_list", "\System\Language"))
         Assert.Equal(CInt(SkipListValue.SkipList_UseDefault).ToString, Value(key, "skip_list", "\Media\Codecs"))
         Assert.Equal(logs + 1, LogCount())
+
+        ' Keys fetched at the same time each hold their own request's credentials.
+        Dim users(39) As String
+        Threading.Tasks.Parallel.For(0, users.Length, Sub(i) users(i) = Value(XDocument.Parse(Host.Fetch("getconfig.aspx", "id=main&lic=L1&user=u" & i)), "params", "\Accounts\Account_0\Username"))
+        Assert.Equal(Enumerable.Range(0, users.Length).Select(Function(i) "u" & i), users)
     End Sub
 
     <Theory>
