@@ -46,7 +46,7 @@ Public Class Dev
 
         Public Shared Sub DoTask()
             If Not Check.CheckGlobalLicense() Then Exit Sub
-            If Not Check.CheckDbAccessiblity() Then Exit Sub
+            If Not Check.CheckDbAccessibility() Then Exit Sub
 
             pRequest = New RequestUrlParams(pUseCryptedParams, pLicense.saltKey)
             If Not Check.CheckLIC() Then Exit Sub
@@ -234,7 +234,7 @@ Public Class Dev
                 Return True
             End Function
 
-            Friend Shared Function CheckDbAccessiblity() As Boolean
+            Friend Shared Function CheckDbAccessibility() As Boolean
                 Dim result As Boolean
 
                 result = DbIsAccessible()
