@@ -201,9 +201,7 @@ Public Class Dev
                 End If
                 Me.echo = Not request("echo") Is Nothing
                 Me.LCID = CStr(IIf(IsNumeric(Me.LCID), Me.LCID, 1033))
-                Dim parsedLcid As String = Me.LCID
-                Call LICID.ParseLICID(parsedLcid, "")
-                Me.LCID = parsedLcid
+                Call LICID.ParseLICID(Me.LCID, "")
 
             End Sub
 
@@ -568,10 +566,8 @@ Public Class Dev
                     Else
                         licParams = String.Format("?type={0}&lcid={1}", CInt(messageType), pRequest.LCID)
                     End If
-                    Dim licArgs() As String
-                    licArgs = {pLicense.autoprovURL, "message.aspx", licParams, brandInfo}
                     Dim licMessageUrl As String
-                    licMessageUrl = String.Format("{0}{1}{2}{3}", licArgs)
+                    licMessageUrl = String.Format("{0}{1}{2}{3}", pLicense.autoprovURL, "message.aspx", licParams, brandInfo)
                     additionalParams.Add(New AutoprovLibs.v2.libParams.AprParamExtended(
                                         "\AutoProvisioning\AfterAutoProvImportedMessageInfoURL", licMessageUrl, True, True))
 
@@ -611,17 +607,15 @@ Public Class Dev
                     If accountFound Then
                         If params.ParamValueIsTrue("\Accounts\CustomLogin\Enabled") Then
                             additionalParams.Add(New AutoprovLibs.v2.libParams.AprParamExtended(
-                                                 "\Accounts\CustomLogin\Enabled", CStr(0), True, True))
+                                                 "\Accounts\CustomLogin\Enabled", "0", True, True))
                         End If
                     ElseIf DevQueries.getSchemeAccountsCounter(pScheme.GUID) > 0 Then
-                        Dim lastIndex As String
-                        lastIndex = "0"
                         params.RemoveSkipItem(
-                                   String.Format("\Accounts\Account_{0}\Password", lastIndex),
+                                   String.Format("\Accounts\Account_{0}\Password", 0),
                                    SkipListValue.SkipList_RemoveItem)
 
                         params.RemoveSkipItem(
-                                   String.Format("\Accounts\Account_{0}\RememberIntUsername", lastIndex),
+                                   String.Format("\Accounts\Account_{0}\RememberIntUsername", 0),
                                    SkipListValue.SkipList_RemoveItem)
 
                         additionalParams.Add(New AutoprovLibs.v2.libParams.AprParamExtended(
@@ -842,19 +836,16 @@ Public Class Dev
                 Dim useCachedControlRequest As Boolean
                 Dim paramList As ArrayList
 
-                writeLogFile = g_WC_ACS_REQUESTS_LOG_BOOTSTRAP = "1"
+                writeLogFile = g_WC_ACS_REQUESTS_LOG_BOOTSTRAP = 1
                 useCachedControlRequest = False
                 path = System.IO.Path.Combine(HttpContext.Current.Request.PhysicalApplicationPath, g_WC_ACS_REQUESTS_LOG_FOLDER)
                 paramList = ACS.RequestParams(pScheme.ACSServer, pScheme.GUID, pRequest.LIC, CInt(pRequest.LCID), pRequest.ACSUsername, pRequest.ACSPassword, EventCodes.ND_NO_EVENT_DEFAULT, writeLogFile, useCachedControlRequest, path)
 
-                Dim paramStringBuilder As Text.StringBuilder
                 Dim acsParam As HelpersAutoprov.ACS.ACSParam
                 Dim paramName As String
                 Dim paramValue As String
 
                 If paramList IsNot Nothing Then
-                    paramStringBuilder = New Text.StringBuilder
-
                     For Each acsParam In paramList
                         paramName = ""
                         paramValue = acsParam.Value
@@ -911,9 +902,7 @@ Public Class Dev
                 aesCryptoServiceProvider.IV = aesCryptoServiceProvider.Key
 
                 Dim buffer As Byte() = System.Text.Encoding.ASCII.GetBytes(inString)
-                Dim Transform As System.Security.Cryptography.ICryptoTransform
-                Transform = aesCryptoServiceProvider.CreateEncryptor()
-                Return Transform.TransformFinalBlock(buffer, 0, buffer.Length)
+                Return aesCryptoServiceProvider.CreateEncryptor().TransformFinalBlock(buffer, 0, buffer.Length)
 
             End Function
 
@@ -941,13 +930,7 @@ Public Class Dev
 
 
             Public Shared Function String2String2(inString As String) As String
-                Dim retBytes As Byte()
-                Dim encrypted As String
-
-                retBytes = AESEncrypt(inString)
-                encrypted = ToBase64(retBytes)
-
-                Return encrypted
+                Return ToBase64(AESEncrypt(inString))
             End Function
 
         End Class ' Encrypt
